@@ -209,15 +209,15 @@ Public Class OidcAuthenticationManager
                     Dim response As HttpResponseMessage = Await client.PostAsync(pkceChallenge, content)
 
                     ' A non-success status becomes an HttpRequestException that carries the
-                    ' response body. A success body without access_token fails with a
+                    ' response body. A success body without id_token fails with a
                     ' NullReferenceException.
                     If response.IsSuccessStatusCode Then
                         Dim responseBody As String = Await response.Content.ReadAsStringAsync()
                         ' Parse the JSON response
                         Dim json As JObject = JObject.Parse(responseBody)
-                        ' Extract the access token from the JSON response
-                        Dim accessToken As String = json("access_token").ToString()
-                        Return accessToken
+                        ' Extract the ID token, which SendLogoutRequest takes as id_token_hint
+                        Dim idToken As String = json("id_token").ToString()
+                        Return idToken
                     Else
                         Dim errorContent As String = Await response.Content.ReadAsStringAsync()
                         Throw New HttpRequestException($"Request failed: {response.StatusCode} ({errorContent})")
@@ -276,11 +276,18 @@ Public Class OidcAuthenticationManager
         Dim startInfo As New ProcessStartInfo(authorizationUrl) With {
             .UseShellExecute = True
             }
-        Process.Start(startInfo)
+        Dim context As HttpListenerContext
+        Try
+            Process.Start(startInfo)
 
-        ' Only the first request that reaches the listener is handled, and its query string
-        ' carries the result.
-        Dim context As HttpListenerContext = Await listener.GetContextAsync()
+            ' Only the first request that reaches the listener is handled, and its query string
+            ' carries the result.
+            context = Await listener.GetContextAsync()
+        Catch
+            ' Free the port, so that a later sign-in can start its listener.
+            listener.Close()
+            Throw
+        End Try
 
         ' Obtain a response object.
         Dim response As HttpListenerResponse = context.Response

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' A stand-in for the OpenID Connect provider, for the tests and the example; not a real sign-in
 ''' service. It serves one client on an HttpListener bound to localhost: /authorize, /token and
-''' /endsession. Tokens are JWTs signed HS256 with the client secret.
+''' /endsession. The ID token is a JWT signed HS256 with the client secret; the access token is opaque.
 ''' </summary>
 Public Class OidcProvider
     Private ReadOnly listener As New HttpListener()
@@ -97,7 +97,7 @@ Public Class OidcProvider
         Dim unsigned As String = Base64Url(Encoding.UTF8.GetBytes("{""alg"":""HS256"",""typ"":""JWT""}")) & "." &
             Base64Url(Encoding.UTF8.GetBytes(claims.ToString(Newtonsoft.Json.Formatting.None)))
         Dim jwt As String = unsigned & "." & Signature(unsigned)
-        Answer(response, 200, New JObject From {{"access_token", jwt}, {"id_token", jwt}, {"token_type", "Bearer"}, {"expires_in", expiresIn}}.ToString())
+        Answer(response, 200, New JObject From {{"access_token", RandomText()}, {"id_token", jwt}, {"token_type", "Bearer"}, {"expires_in", expiresIn}}.ToString())
     End Sub
 
     Private Sub EndSession(query As NameValueCollection, response As HttpListenerResponse)
