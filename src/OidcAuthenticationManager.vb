@@ -190,7 +190,7 @@ Public Class OidcAuthenticationManager
             Try
                 Using client As New HttpClient()
                     ' Token endpoint and client credentials
-                    Dim pkceChallenge As String = _TokenReqUri
+                    Dim tokenEndpoint As String = _TokenReqUri
                     Dim credentials As String = String.Format("{0}:{1}", _ClientID, _ClientSecret)
                     Dim encodedCredentials As String = Convert.ToBase64String(Encoding.UTF8.GetBytes(credentials))
 
@@ -206,7 +206,7 @@ Public Class OidcAuthenticationManager
                         }
                     Dim content As New FormUrlEncodedContent(postData)
 
-                    Dim response As HttpResponseMessage = Await client.PostAsync(pkceChallenge, content)
+                    Dim response As HttpResponseMessage = Await client.PostAsync(tokenEndpoint, content)
 
                     ' A non-success status becomes an HttpRequestException that carries the
                     ' response body. A success body without id_token fails with a
