@@ -236,7 +236,7 @@ Public Class OidcAuthenticationManager
     ''' replaces them, and the first one then fails its state check.
     ''' </summary>
     Public Async Function GetAccessTokenAsync() As Task(Of OidcTokenResult)
-        Dim AccessToken As String
+        Dim IdToken As String
 
         ' Load state with random string
         state = GenerateRandomString(16)
@@ -324,9 +324,9 @@ Public Class OidcAuthenticationManager
 
         'REQUEST AN ACCESS TOKEN
         Dim GetAccessHandler As New TokenHandler
-        AccessToken = Await GetAccessHandler.GetAccessTokenAsync(AuthorizationCode, pkceSecret)
+        IdToken = Await GetAccessHandler.GetAccessTokenAsync(AuthorizationCode, pkceSecret)
 
-        Dim result As OidcTokenResult = New OidcTokenResult() With {.IdToken = AccessToken, .SessionState = SessionState}
+        Dim result As OidcTokenResult = New OidcTokenResult() With {.IdToken = IdToken, .SessionState = SessionState}
 
         Return result
 
